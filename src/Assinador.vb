@@ -5,7 +5,7 @@ Imports Org.BouncyCastle.Cms
 
 Public Class Assinador
 
-    Private signAlg As RSACryptoServiceProvider
+    Protected signAlg As RSACryptoServiceProvider
 
     Public ReadOnly Property PublicParams() As RSAParameters
 

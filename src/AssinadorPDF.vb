@@ -179,6 +179,7 @@ Imports System.Security.Cryptography
 
     Public Sub SelecionaCertificadoDigital(ByVal Handle As IntPtr, Optional RepositorioCert As TipoRepositorioCert = TipoRepositorioCert.My, Optional SelecionaUnico As Boolean = False)
         signCert = GerenciadorCertStore.ObtemCertificado(RepositorioCert, Handle, SelecionaUnico, False, "")
+        signAlg = CType(signCert.PrivateKey, RSACryptoServiceProvider)
     End Sub
 
 End Class

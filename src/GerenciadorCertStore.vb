@@ -19,7 +19,7 @@ Public Class GerenciadorCertStore
     ' Certificates is read before Close, and the returned collection is used after the store is
     ' closed.
     _store.Open(OpenFlags.ReadOnly)
-    _certificates = _store.Certificates
+    _certificates = New X509Certificate2Collection(_store.Certificates)
     _store.Close()
 
 
@@ -72,7 +72,7 @@ Public Class GerenciadorCertStore
 
 
     _store.Open(OpenFlags.ReadOnly)
-    _certificates = _store.Certificates
+    _certificates = New X509Certificate2Collection(_store.Certificates)
     _store.Close()
 
     ' Each filter removes in place and advances _index only when it keeps an item, because Remove

@@ -165,6 +165,8 @@ Public Class frmPrincipal
     End Sub
 
     Private Sub frmPrincipal_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        txtMotivo.Text = My.Settings.Motivo
+        txtLocal.Text = My.Settings.Local
     End Sub
 
     Private Sub btnSaida_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSaida.Click
