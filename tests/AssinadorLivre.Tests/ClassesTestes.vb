@@ -1,0 +1,184 @@
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.Pkcs
+Imports System.Text
+Imports AssinadorLivre
+Imports iTextSharp.text.pdf
+
+' The public classes (A1 to A5) as another program calls them.
+Public Class AssinadorPDFTestes
+
+    <Fact>
+    Public Sub A1_assina_com_o_certificado_dado_e_certifica()
+        Dim usuario = Certificado("Teste Usuario")
+        Dim saida = Path.Combine(Pasta, "a1-certificado.pdf")
+        Dim assinador As New AssinadorPDF(usuario)
+        assinador.GarantiaDaAssinatura = AssinadorPDF.TipoGarantiaDaAssinatura.AlteracoesNaoPermitidas
+        assinador.AssinaPDF(CriaPdf("a1.pdf"), saida, "Revisão final", "São Paulo")
+
+        Assert.Equal(usuario.Thumbprint, Signatarios(saida).Single().Thumbprint)
+        Dim texto = Encoding.ASCII.GetString(File.ReadAllBytes(saida))
+        Assert.Contains("<FEFF" & BitConverter.ToString(Encoding.BigEndianUnicode.GetBytes("Revisão final")).Replace("-", "") & ">", texto)
+        Assert.Contains("<FEFF" & BitConverter.ToString(Encoding.BigEndianUnicode.GetBytes("São Paulo")).Replace("-", "") & ">", texto)
+        Dim leitor As New PdfReader(saida)
+        Assert.Equal(1, leitor.GetCertificationLevel())
+        leitor.Close()
+    End Sub
+
+    <Fact>
+    Public Sub A1_certificado_escolhido_no_dialogo_assina_com_a_sua_chave()
+        Dim assinador As New AssinadorPDF()
+        Responde(Sub() assinador.SelecionaCertificadoDigital(IntPtr.Zero), Escolhe("Teste Usuario"))
+        Dim saida = Path.Combine(Pasta, "a1-escolhido.pdf")
+        assinador.AssinaPDF(CriaPdf("a1-escolha.pdf"), saida)
+        Assert.Equal(Certificado("Teste Usuario").Thumbprint, Signatarios(saida).Single().Thumbprint)
+    End Sub
+
+    <Fact>
+    Public Sub A1_entrada_inexistente_da_PDFException_e_nao_grava()
+        Dim assinador As New AssinadorPDF(Certificado("Teste Usuario"))
+        Dim saida = Path.Combine(Pasta, "a1-nada.pdf")
+        Dim ex = Assert.Throws(Of PDFException)(Sub() assinador.AssinaPDF(Path.Combine(Pasta, "nao-existe.pdf"), saida))
+        Assert.Equal(PDFException.TipoErroPDF.AberturaDoArquivoPDF, ex.CodigoDeErro)
+        Assert.Equal(PDFException.TipoErroPDF.AberturaDoArquivoPDF, assinador.CodigoUltimoErro)
+        Assert.Equal("Erro na abertura do arquivo PDF.", ex.Message)
+        Assert.IsType(Of FileNotFoundException)(ex.InnerException)
+        Assert.False(File.Exists(saida))
+    End Sub
+
+End Class
+
+Public Class AssinadorTestes
+
+    Private ReadOnly dados As Byte() = Encoding.UTF8.GetBytes("documento")
+    Private ReadOnly hash As Byte() = SHA1.Create().ComputeHash(dados)
+
+    <Fact>
+    Public Sub A2_assina_e_verifica_com_a_chave_do_certificado()
+        Dim usuario = Certificado("Teste Usuario")
+        Dim assinador As New Assinador(usuario)
+        Assert.True(Assinador.VerificaDadosAssinados(dados, assinador.AssinaDados(dados), usuario))
+        Assert.True(Assinador.VerificaHashAssinado(hash, assinador.AssinaHash(hash), usuario))
+        Assert.False(Assinador.VerificaDadosAssinados(Encoding.UTF8.GetBytes("outro"), assinador.AssinaDados(dados), usuario))
+    End Sub
+
+    <Fact>
+    Public Sub A2_par_novo_e_conteiner_CSP_verificam_com_a_chave_publica()
+        For Each assinador In {New Assinador(), New Assinador(Nothing, "assinador-livre-teste")}
+            Assert.True(Assinador.VerificaDadosAssinados(dados, assinador.AssinaDados(dados), assinador.PublicParams))
+            Assert.True(Assinador.VerificaHashAssinado(hash, assinador.AssinaHash(hash), assinador.PublicParams))
+        Next
+        Dim outro As New Assinador()
+        Assert.False(Assinador.VerificaDadosAssinados(dados, outro.AssinaDados(dados), New Assinador().PublicParams))
+    End Sub
+
+    <Fact>
+    Public Sub A2_SignedData_anexado_e_separado()
+        Dim usuario = Certificado("Teste Usuario")
+        For Each desatachado In {False, True}
+            Dim cms As New SignedCms(New ContentInfo(dados), desatachado)
+            cms.Decode(Assinador.AssinaDados(dados, desatachado, usuario, DateTime.Now))
+            cms.CheckSignature(True)
+            Assert.Equal(usuario.Thumbprint, cms.SignerInfos(0).Certificate.Thumbprint)
+            Assert.Equal(dados, cms.ContentInfo.Content)
+        Next
+    End Sub
+
+End Class
+
+Public Class CertHashTestes
+
+    <Fact>
+    Public Sub A3_hash_de_texto_bytes_arquivo_e_stream()
+        Dim esperado = "A9-99-3E-36-47-06-81-6A-BA-3E-25-71-78-50-C2-6C-9C-D0-D8-9D"
+        Dim arquivo = Path.Combine(Pasta, "abc.txt")
+        File.WriteAllText(arquivo, "abc")
+        Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHash("abc", SHA1.Create())))
+        Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHash(Encoding.ASCII.GetBytes("abc"), SHA1.Create())))
+        Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHashDeArquivo(arquivo, SHA1.Create())))
+        Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHash(New MemoryStream(Encoding.ASCII.GetBytes("abc")), SHA1.Create())))
+    End Sub
+
+    ' A file read in several blocks, and an empty one, give the hash of all their bytes.
+    <Fact>
+    Public Sub A3_arquivo_grande_e_vazio()
+        For Each tamanho In {300000, 0}
+            Dim bytes = Enumerable.Range(0, tamanho).Select(Function(i) CByte(i Mod 251)).ToArray()
+            Dim arquivo = Path.Combine(Pasta, "bloco" & tamanho & ".bin")
+            File.WriteAllBytes(arquivo, bytes)
+            Assert.Equal(SHA1.Create().ComputeHash(bytes), CertHash.ObtemHashDeArquivo(arquivo, SHA1.Create()))
+        Next
+    End Sub
+
+End Class
+
+Public Class GerenciadorCertStoreTestes
+
+    Private Function Codigo(acao As Action) As CertDigitalException.TipoErroCertDigital
+        Return Assert.Throws(Of CertDigitalException)(acao).CodigoDeErro
+    End Function
+
+    <Fact>
+    Public Sub A4_filtros_de_chave_nome_e_validade()
+        Dim achado = GerenciadorCertStore.ObtemCertificado(StoreName.My, True, True, "Teste Usuario", True, False, False, False, IntPtr.Zero)
+        Assert.Equal("CN=Teste Usuario", achado.Subject)
+        Assert.Equal(CertDigitalException.TipoErroCertDigital.SemCertificadosParaSelecao,
+                     Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, True, True, "Teste Semchave", False, False, False, True, IntPtr.Zero)))
+        Assert.Equal(CertDigitalException.TipoErroCertDigital.SemCertificadosParaSelecao,
+                     Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, True, False, "Teste Intruso", False, False, False, False, IntPtr.Zero)))
+        Assert.Equal(CertDigitalException.TipoErroCertDigital.CertificadoDigitalInvalido,
+                     Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, True, False, "Teste Intruso", True, False, False, True, IntPtr.Zero)))
+    End Sub
+
+    <Fact>
+    Public Sub A4_dialogo_escolhe_cancela_ou_recusa_invalido()
+        Dim achado As X509Certificate2 = Nothing
+        Responde(Sub() achado = GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero), Escolhe("Teste Usuario"))
+        Assert.Equal("CN=Teste Usuario", achado.Subject)
+        Responde(Sub() Assert.Equal(CertDigitalException.TipoErroCertDigital.CertificadoNaoSelecionado,
+                                    Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero))), Botao(DialogResult.Cancel))
+        Responde(Sub() Assert.Equal(CertDigitalException.TipoErroCertDigital.CertificadoDigitalInvalido,
+                                    Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero))), Escolhe("Teste Intruso"))
+    End Sub
+
+End Class
+
+Public Class AnalisadorPDFTestes
+
+    <Fact>
+    Public Sub A5_maior_resolucao_de_arquivo_e_de_leitor_aberto()
+        Dim x, y As Single
+        AnalisadorPDF.ObtemMaiorResolucaoImagem(CriaPdf("a5.pdf", 150, 300), x, y)
+        Assert.Equal({300.0F, 300.0F}, {x, y})
+        Dim leitor As New PdfReader(CriaPdf("a5-sem.pdf"))
+        AnalisadorPDF.ObtemMaiorResolucaoImagem(leitor, x, y)
+        leitor.Close()
+        Assert.Equal({0.0F, 0.0F}, {x, y})
+    End Sub
+
+End Class
+
+Public Class RegrasTestes
+
+    ' What the window's refusals rest on.
+    <Fact>
+    Public Sub PdfReader_protegido_sem_permissoes_e_sem_assinaturas()
+        Dim protegido As New PdfReader(CriaPdfProtegido("regras-protegido.pdf"))
+        Assert.False(protegido.IsOpenedWithFullPermissions)
+        protegido.Close()
+        Dim simples As New PdfReader(CriaPdf("regras.pdf"))
+        Assert.True(simples.IsOpenedWithFullPermissions)
+        Assert.Empty(simples.AcroFields.GetSignatureNames())
+        Assert.Equal(PdfSignatureAppearance.NOT_CERTIFIED, simples.GetCertificationLevel())
+        simples.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Mensagens_das_excecoes()
+        Assert.Equal("Arquivo inexistente.", New PDFException(PDFException.TipoErroPDF.ArquivoInexistente).Message)
+        Assert.Equal("Erro na gravação do arquivo PDF. disco cheio", New PDFException(PDFException.TipoErroPDF.GravacaoDoArquivoPDF, "disco cheio").Message)
+        Assert.Equal("Nenhum certificado selecionado", New CertDigitalException(CertDigitalException.TipoErroCertDigital.CertificadoNaoSelecionado).Message)
+        Assert.Equal("Não existe chave privada associada ao certificado." & vbCrLf & "detalhe",
+                     New CertDigitalException(CertDigitalException.TipoErroCertDigital.CertificadoSemChavePrivada, "detalhe").Message)
+    End Sub
+
+End Class
