@@ -31,7 +31,7 @@ Namespace iTextSharp.text.pdf
 
         Public Sub New(filename As String)
             Bytes = File.ReadAllBytes(filename)
-            Documento = PdfDocument.Open(Bytes)
+            Documento = PdfDocument.Open(Bytes, New ParsingOptions() With {.SkipMissingFonts = True})
         End Sub
 
         Public ReadOnly Property NumberOfPages As Integer

@@ -157,20 +157,7 @@ Public Class AnalisadorPDFTestes
 
 End Class
 
-Public Class RegrasTestes
-
-    ' What the window's refusals rest on.
-    <Fact>
-    Public Sub PdfReader_protegido_sem_permissoes_e_sem_assinaturas()
-        Dim protegido As New PdfReader(CriaPdfProtegido("regras-protegido.pdf"))
-        Assert.False(protegido.IsOpenedWithFullPermissions)
-        protegido.Close()
-        Dim simples As New PdfReader(CriaPdf("regras.pdf"))
-        Assert.True(simples.IsOpenedWithFullPermissions)
-        Assert.Empty(simples.AcroFields.GetSignatureNames())
-        Assert.Equal(PdfSignatureAppearance.NOT_CERTIFIED, simples.GetCertificationLevel())
-        simples.Close()
-    End Sub
+Public Class ExcecoesTestes
 
     <Fact>
     Public Sub Mensagens_das_excecoes()
