@@ -37,9 +37,6 @@ Namespace iTextSharp.text.pdf.security
             Dim tamanho = If(estimatedSize = 0, 8192, estimatedSize)
             Dim inicio, fim As Integer
             Dim pdf = sap.Stamper.Atualizacao(tamanho, inicio, fim)
-            Dim faixa = String.Format("[0 {0} {1} {2}]", inicio, fim, pdf.Length - fim)
-            Dim posicaoFaixa = inicio - " /Contents ".Length - 40
-            System.Text.Encoding.ASCII.GetBytes(faixa, 0, faixa.Length, pdf, posicaoFaixa)
 
             Dim algoritmo = externalSignature.GetHashAlgorithm()
             Dim resumo = DigestUtilities.GetDigest(algoritmo)

@@ -60,7 +60,7 @@ Namespace iTextSharp.text.pdf
             If referencias IsNot Nothing Then
                 For Each referencia In referencias.Data
                     Dim d = Dicionario(referencia)
-                    If TypeOf Item(d, "TransformMethod") Is NameToken AndAlso CType(Item(d, "TransformMethod"), NameToken).Data = "DocMDP" Then
+                    If TryCast(Item(d, "TransformMethod"), NameToken)?.Data = "DocMDP" Then
                         Dim p = TryCast(Item(Dicionario(Item(d, "TransformParams")), "P"), NumericToken)
                         Return If(p Is Nothing, 2, p.Int)
                     End If
@@ -186,8 +186,9 @@ Namespace iTextSharp.text.pdf
         End Function
 
         ' The input followed by one update that adds the signature field, its widget on the page
-        ' and its signature dictionary, whose Contents is a placeholder of tamanho bytes.
-        ' inicioContents and fimContents delimit that hex string, brackets included.
+        ' and its signature dictionary, whose Contents is a placeholder of tamanho bytes and whose
+        ' ByteRange covers all but it. inicioContents and fimContents delimit that hex string,
+        ' brackets included.
         Friend Function Atualizacao(tamanho As Integer, ByRef inicioContents As Integer, ByRef fimContents As Integer) As Byte()
             Dim sap = SignatureAppearance
             Dim trailer = Leitor.Documento.Structure.Trailer
@@ -209,9 +210,11 @@ Namespace iTextSharp.text.pdf
             If sap.CertificationLevel <> PdfSignatureAppearance.NOT_CERTIFIED Then
                 assinatura.Append(" /Reference [<< /Type /SigRef /TransformMethod /DocMDP /TransformParams << /Type /TransformParams /P " & sap.CertificationLevel & " /V /1.2 >> >>]")
             End If
-            assinatura.Append(" /ByteRange " & Space(40) & " /Contents ")
+            assinatura.Append(" /ByteRange ")
             deslocamentos(numAssinatura) = saida.Position.ToString("0000000000") & " 00000"
             Escreve(saida, numAssinatura & " 0 obj" & vbLf & assinatura.ToString())
+            Dim posicaoFaixa = CInt(saida.Position)
+            Escreve(saida, Space(40) & " /Contents ")
             inicioContents = CInt(saida.Position)
             Escreve(saida, "<" & New String("0"c, tamanho * 2) & ">")
             fimContents = CInt(saida.Position)
@@ -254,6 +257,8 @@ Namespace iTextSharp.text.pdf
             Dim texto = Encoding.ASCII.GetString(Leitor.Bytes)
             Dim anterior = Regex.Match(texto.Substring(texto.LastIndexOf("startxref")), "\d+").Value
             Escreve(saida, " /Prev " & anterior & " >>" & vbLf & "startxref" & vbLf & inicioXref & vbLf & "%%EOF" & vbLf)
+            saida.Position = posicaoFaixa
+            Escreve(saida, String.Format("[0 {0} {1} {2}]", inicioContents, fimContents, saida.Length - fimContents))
             Return saida.ToArray()
         End Function
 

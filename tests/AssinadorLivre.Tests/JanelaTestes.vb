@@ -73,9 +73,8 @@ Public Class JanelaTestes
         Dim leitor As New PdfReader(saida2)
         Assert.Equal({"AssinaturaVELROVO-Res0X0", "AssinaturaVELROVO1-Res0X0"}, leitor.AcroFields.GetSignatureNames())
         leitor.Close()
-        Dim usuario = Certificado("Teste Usuario")
-        Assert.All(Signatarios(saida2), Sub(c) Assert.Equal(usuario.Thumbprint, c.Thumbprint))
-        Assert.Equal(2, Signatarios(saida2).Count)
+        Dim usuario = Certificado("Teste Usuario").Thumbprint
+        Assert.Equal({usuario, usuario}, Signatarios(saida2).Select(Function(c) c.Thumbprint))
     End Sub
 
     <Fact>
@@ -98,7 +97,7 @@ Public Class JanelaTestes
         Dim saida = Path.Combine(Pasta, "recusado.pdf")
         Dim entrada = CriaPdf("simples.pdf")
         Dim certificado = Path.Combine(Pasta, "certificado.pdf")
-        Dim assinador As New AssinadorPDF(AssinadorLivre.Tests.Apoio.Certificado("Teste Usuario"))
+        Dim assinador As New AssinadorPDF(Apoio.Certificado("Teste Usuario"))
         assinador.GarantiaDaAssinatura = AssinadorPDF.TipoGarantiaDaAssinatura.AlteracoesNaoPermitidas
         assinador.AssinaPDF(entrada, certificado)
 
