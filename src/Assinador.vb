@@ -97,8 +97,8 @@ Public Class Assinador
                 sd = sdGen.Generate(New CmsProcessableByteArray(BufferParaAssinar), Not Desatachado)
 
                 'Deslocar do objeto SignedData de BouncyCastle para o objeto SignedCms de .NET
-                signedbytes = sd.GetEncoded()
-                cms = New SignedCms()
+                signedbytes = sd.GetEncoded("DER")
+                cms = New SignedCms(certifChain, Desatachado)
                 cms.Decode(signedbytes) ' E sugerido que a importacao seja efetuada em duas etapas, para assegurar que o conteudo desatachado seja preservado.
             Else
                 cms = New SignedCms(certifChain, Desatachado)

@@ -2,6 +2,11 @@ Imports System.Security.Cryptography
 Imports System.Security.Cryptography.Pkcs
 Imports System.Text
 Imports AssinadorLivre
+Imports Org.BouncyCastle.Asn1.X509
+Imports Org.BouncyCastle.Cms
+Imports Org.BouncyCastle.Crypto.Operators
+Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.X509
 Imports iTextSharp.text.pdf
 
 ' The public classes (A1 to A5) as another program calls them.
@@ -71,15 +76,24 @@ Public Class AssinadorTestes
         Assert.False(Assinador.VerificaDadosAssinados(dados, outro.AssinaDados(dados), New Assinador().PublicParams))
     End Sub
 
+    ' Attached and detached, without and with a CRL list, which the SignedData then holds.
     <Fact>
-    Public Sub A2_SignedData_anexado_e_separado()
+    Public Sub A2_SignedData_anexado_e_separado_sem_e_com_CRL()
         Dim usuario = Certificado("Teste Usuario")
-        For Each desatachado In {False, True}
-            Dim cms As New SignedCms(New ContentInfo(dados), desatachado)
-            cms.Decode(Assinador.AssinaDados(dados, desatachado, usuario, DateTime.Now))
-            cms.CheckSignature(True)
-            Assert.Equal(usuario.Thumbprint, cms.SignerInfos(0).Certificate.Thumbprint)
-            Assert.Equal(dados, cms.ContentInfo.Content)
+        Dim gerador As New X509V2CrlGenerator()
+        gerador.SetIssuerDN(New X509Name("CN=AC Teste AssinadorLivre"))
+        gerador.SetThisUpdate(DateTime.UtcNow)
+        Dim crl = gerador.Generate(New Asn1SignatureFactory("SHA256WITHRSA", DotNetUtilities.GetRsaKeyPair(New RSACryptoServiceProvider()).Private))
+        For Each crls In {Nothing, New List(Of X509Crl) From {crl}}
+            For Each desatachado In {False, True}
+                Dim assinado = Assinador.AssinaDados(dados, desatachado, usuario, DateTime.Now, crls)
+                Dim cms As New SignedCms(New ContentInfo(dados), desatachado)
+                cms.Decode(assinado)
+                cms.CheckSignature(True)
+                Assert.Equal(usuario.Thumbprint, cms.SignerInfos(0).Certificate.Thumbprint)
+                Assert.Equal(dados, cms.ContentInfo.Content)
+                Assert.Equal(If(crls, New List(Of X509Crl)), New CmsSignedData(assinado).GetCrls("Collection").GetMatches(Nothing).Cast(Of X509Crl)())
+            Next
         Next
     End Sub
 
