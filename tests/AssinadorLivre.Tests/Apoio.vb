@@ -43,9 +43,7 @@ Friend Module Apoio
     Friend Function CriaPdfProtegido(nome As String) As String
         Dim origem = CriaPdf("origem-" & nome)
         Dim caminho = Path.Combine(Pasta, nome)
-        Using qpdf = Process.Start(New ProcessStartInfo("qpdf", "--encrypt """" dono 256 --modify=none -- """ & origem & """ """ & caminho & """") With {.UseShellExecute = False})
-            qpdf.WaitForExit()
-        End Using
+        Shell("qpdf --encrypt """" dono 256 --modify=none -- """ & origem & """ """ & caminho & """", AppWinStyle.Hide, True)
         Return caminho
     End Function
 
