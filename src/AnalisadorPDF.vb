@@ -30,6 +30,7 @@ Public Class AnalisadorPDF
 
                 If img.HorizontalResolution > MaxResHorizontal Then MaxResHorizontal = img.HorizontalResolution
                 If img.VerticalResolution > MaxResVertical Then MaxResVertical = img.VerticalResolution
+                img.Dispose()
 
             Catch : End Try
 

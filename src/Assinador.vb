@@ -82,7 +82,7 @@ Public Class Assinador
             Signer = New CmsSigner(Cert)
             Signer.SignedAttributes.Add(Pkcs9ST)
             Signer.IncludeOption = X509IncludeOption.WholeChain
-            Signer.DigestAlgorithm = New System.Security.Cryptography.Oid(CryptoConfig.MapNameToOID("SHA1"))
+            Signer.DigestAlgorithm = New System.Security.Cryptography.Oid(CryptoConfig.MapNameToOID("SHA256"))
 
             Dim cms As SignedCms
             If Not Crl Is Nothing Then

@@ -14,7 +14,7 @@ Public Class AssinadorMobileID
 
     'used for sync call
     <DllImport("kernel32.dll")> _
-    Private Shared Sub Sleep(dwMilliseconds As Long)
+    Private Shared Sub Sleep(dwMilliseconds As Integer)
     End Sub
 
     Sub New(ByVal cert As X509Certificate2)
@@ -234,7 +234,7 @@ Public Class AssinadorPDFMobileID
         ' Guarda os parâmetros da assinatura visível
         signPosicaoAssinatura = PosicaoAssinatura
         signName = NomeDaAssinatura
-        signRect = New Rectangle(rect_x, rect_y, rect_lx, rect_ly)
+        signRect = New Rectangle(rect_x, rect_y, rect_x + rect_lx, rect_y + rect_ly)
         signPage = Pagina
     End Sub
 
@@ -351,9 +351,13 @@ Public Class AssinadorPDFMobileID
                 ' Sempre guarda a data/hora desta assinatura
                 sap.SignDate = DateTime.Now
 
-                ' A zero-size rectangle makes the field invisible, so the stored position and page
-                ' are not applied here.
-                sap.SetVisibleSignature(New Rectangle(0, 0, 0, 0), 1, signName)
+                ' A zero-size rectangle makes the field invisible; a visible position uses the
+                ' stored rectangle and page.
+                If signPosicaoAssinatura = TipoPosicaoAssinatura.Invisivel Then
+                    sap.SetVisibleSignature(New Rectangle(0, 0, 0, 0), 1, signName)
+                Else
+                    sap.SetVisibleSignature(signRect, signPage, signName)
+                End If
 
                 ' The enum values equal iText's certification levels: 0 not certified, 1 no
                 ' changes, 2 form filling, 3 form filling and annotations.
@@ -388,6 +392,8 @@ Public Class AssinadorPDFMobileID
                 Dim tsaClient As ITSAClient = Nothing
                 Dim crlList As List(Of ICrlClient) = Nothing
                 Dim ocspClient As IOcspClient = Nothing
+            Catch ex As PDFException
+                Throw
             Catch ex As Exception
                 GeraErro(PDFException.TipoErroPDF.AssinaturaDoArquivoPDF, ex)
             End Try
@@ -479,6 +485,7 @@ Public Class AssinadorPDFMobileID
                     foutList(iDoLote).Flush()
                 ElseIf Not isLote Then
                     foutList(iDoLote).Flush()
+                    foutList(iDoLote).Close()
                 End If
             Catch
             End Try

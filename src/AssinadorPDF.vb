@@ -77,7 +77,7 @@ Imports System.Security.Cryptography
         Dim lyPt As Single = 72 * ly / 2.54
         signPosicaoAssinatura = PosicaoAssinatura
         signName = NomeDaAssinatura
-        signRect = New Rectangle(xPt, yPt, lxPt, lyPt)
+        signRect = New Rectangle(xPt, yPt, xPt + lxPt, yPt + lyPt)
         signPage = Pagina
     End Sub
     Friend Function GetEncryptionAlgorithm() As String Implements IExternalSignature.GetEncryptionAlgorithm
@@ -85,11 +85,11 @@ Imports System.Security.Cryptography
     End Function
 
     Friend Function GetHashAlgorithm() As String Implements IExternalSignature.GetHashAlgorithm
-        Return "SHA-1"
+        Return "SHA-256"
     End Function
 
     Friend Function Sign(ByVal message() As Byte) As Byte() Implements IExternalSignature.Sign
-        Return AssinaDados(message)
+        Return signAlg.SignData(message, New SHA256CryptoServiceProvider)
     End Function
 
     Public Sub AssinaPDF(ByVal ArquivoDeEntrada As String, ByVal ArquivoDeSaida As String, Optional Motivo As String = "", Optional Local As String = "VELROVO")
@@ -130,7 +130,11 @@ Imports System.Security.Cryptography
                 .Reason = Motivo
                 .Location = Local
                 .SignDate = DateTime.Now
-                .SetVisibleSignature(New Rectangle(0, 0, 0, 0), 1, signName)
+                If signPosicaoAssinatura = TipoPosicaoAssinatura.Invisivel Then
+                    .SetVisibleSignature(New Rectangle(0, 0, 0, 0), 1, signName)
+                Else
+                    .SetVisibleSignature(signRect, signPage, signName)
+                End If
                 .CertificationLevel = signGarantiaDaAssinatura
             End With
 

@@ -50,6 +50,7 @@
     End Sub
 
     Public Sub New(ByVal Codigo As TipoErroCertDigital, ByVal ex As Exception, Optional ByVal MensagemExtra As String = "")
+        MyBase.New(MensagemExtra, ex)
         pCodigoErro = Codigo
         pMensagemExtra = MensagemExtra
     End Sub

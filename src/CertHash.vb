@@ -41,10 +41,9 @@ Public Class CertHash
     ''' </remarks>
     Public Shared Function ObtemHash(ByVal Texto As String, ByVal AlgoritmoDeHash As HashAlgorithm) As Byte()
         Try
-            ' ASCII turns every non-ASCII character into "?", so texts differing only in such
-            ' characters give the same hash; a null text fails here and is reported as
-            ' CertDigitalException.
-            Dim TextoBuffer() As Byte = System.Text.Encoding.ASCII.GetBytes(Texto)
+            ' The text is hashed as UTF-8, which gives ASCII text its ASCII bytes; a null text
+            ' fails here and is reported as CertDigitalException.
+            Dim TextoBuffer() As Byte = System.Text.Encoding.UTF8.GetBytes(Texto)
 
             Return AlgoritmoDeHash.ComputeHash(TextoBuffer)
         Catch ex As Exception
@@ -131,6 +130,7 @@ Public Class CertHash
     ''' </list>
     ''' </remarks>
     Public Shared Function ObtemHashDeArquivo(ByVal Arquivo As String, ByVal AlgoritmoDeHash As HashAlgorithm) As Byte()
+        Dim fs As System.IO.FileStream = Nothing
         Try
             Dim TamanhoBufferEmKB As Integer = 128
 
@@ -140,7 +140,7 @@ Public Class CertHash
             Dim buffer2(TamanhoBufferEmKB * 1024) As Byte
             Dim nLen As Integer
             Dim tamanhoArquivo As Long, acumuladorDeBytes As Long
-            Dim fs As New System.IO.FileStream(Arquivo, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read, TamanhoBufferEmKB * 1024)
+            fs = New System.IO.FileStream(Arquivo, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read, TamanhoBufferEmKB * 1024)
 
             tamanhoArquivo = fs.Length
             acumuladorDeBytes = 0
@@ -183,6 +183,7 @@ Public Class CertHash
 
             Return hash
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             Throw New CertDigitalException("Erro ao gerar hash de arquivo.", ex)
         End Try
     End Function

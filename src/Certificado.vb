@@ -270,9 +270,10 @@ Class Certificado
     'Retorna uma string que representa o nome da pessoa que possui o certificado passado como parâmetro
     Public Shared Function ObtemNomeDonoCertificado(Cert As X509Certificate2, Optional ByVal ComNumeroIdentificador As Boolean = True) As String
         Dim IniPos, FimPos As Integer
-        ' Subject is expected to contain "CN=". Mid is 1-based, and IniPos + 3 skips the "CN="
-        ' itself.
+        ' Mid is 1-based, and IniPos + 3 skips the "CN=" itself. A Subject without "CN=" is
+        ' returned whole.
         IniPos = InStr(Cert.Subject, "CN=")
+        If IniPos = 0 Then Return Cert.Subject
         ' For "CN=NOME:123, O=X", True stops at the comma and gives "NOME:123"; False stops at the
         ' colon and gives "NOME". With False and no colon, everything after "CN=" to the end is
         ' returned.
@@ -287,16 +288,17 @@ Class Certificado
     End Function
 
     Public Shared Function BytesAleatorios(Optional ByVal QtdBytes As Integer = 32) As Byte()
-        Dim ret(QtdBytes) As Byte
+        Dim ret(QtdBytes - 1) As Byte
         Dim Rand As New RNGCryptoServiceProvider
         Rand.GetBytes(ret)
+        Rand.Dispose()
         Return ret
     End Function
 
     Public Shared Sub CriaCertificadoAutoAssinado(NomeDoCertificado As String, AliasDoCertificado As String, ArquivoDoCertificado As String, ArquivoDaChavePrivada As String, Senha As String, InicioDaValidade As DateTime, FimDaValidade As DateTime)
         Dim KeyGenerator As New RsaKeyPairGenerator()
-        ' The 1024-bit RSA key pair is seeded from fresh random bytes on every call.
-        KeyGenerator.Init(New KeyGenerationParameters(New SecureRandom(Certificado.BytesAleatorios()), 1024))
+        ' The 2048-bit RSA key pair is seeded from fresh random bytes on every call.
+        KeyGenerator.Init(New KeyGenerationParameters(New SecureRandom(Certificado.BytesAleatorios()), 2048))
         Dim KeyPair As AsymmetricCipherKeyPair = KeyGenerator.GenerateKeyPair()
 
         ' A version 1 certificate carries no extensions, so it has no key usage or basic
@@ -312,7 +314,7 @@ Class Certificado
         CertificateGenerator.SetNotAfter(FimDaValidade)
         CertificateGenerator.SetSubjectDN(CertName)
         CertificateGenerator.SetPublicKey(KeyPair.Public)
-        CertificateGenerator.SetSignatureAlgorithm("SHA1withRSA")
+        CertificateGenerator.SetSignatureAlgorithm("SHA256withRSA")
 
         Dim Cert As Org.BouncyCastle.X509.X509Certificate = CertificateGenerator.Generate(KeyPair.Private)
 
@@ -332,8 +334,11 @@ Class Certificado
             ' FileMode.Create replaces any existing file.
             Dim p12File As New System.IO.FileStream(ArquivoDaChavePrivada, System.IO.FileMode.Create, System.IO.FileAccess.Write)
             ' Senha must not be Nothing; it protects the PKCS#12 file and its private key.
-            store.Save(p12File, Senha.ToCharArray(), New SecureRandom(Certificado.BytesAleatorios()))
-            p12File.Close()
+            Try
+                store.Save(p12File, Senha.ToCharArray(), New SecureRandom(Certificado.BytesAleatorios()))
+            Finally
+                p12File.Close()
+            End Try
         End If
 
     End Sub

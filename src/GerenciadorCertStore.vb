@@ -4,8 +4,9 @@ Imports System.Security.Cryptography.X509Certificates
 Public Class GerenciadorCertStore
 
   ''' <summary>
-  ''' Overload with no filtering: every certificate in the current user's store is offered. The
-  ''' store is opened read-only, so nothing is ever changed in it.
+  ''' The certificates of the current user's store, filtered by private key and by a text in the
+  ''' Subject as in the overload below, are offered. The store is opened read-only, so nothing is
+  ''' ever changed in it.
   ''' </summary>
   Public Shared Function ObtemCertificado(ByVal storeName As StoreName, ByVal Handle As IntPtr, Optional ByVal SelecionaUnico As Boolean = False, Optional ByVal SoComChavePrivada As Boolean = False, Optional ByVal FiltroPorNome As String = "") As X509Certificate2
 
@@ -22,6 +23,14 @@ Public Class GerenciadorCertStore
     _certificates = New X509Certificate2Collection(_store.Certificates)
     _store.Close()
 
+    ' InStr of an empty FiltroPorNome is 1, so that filter keeps every certificate.
+    While (_index < _certificates.Count)
+      If (SoComChavePrivada And Not _certificates(_index).HasPrivateKey) OrElse InStr(_certificates(_index).Subject, FiltroPorNome) = 0 Then
+        _certificates.Remove(_certificates(_index))
+      Else
+        _index = _index + 1
+      End If
+    End While
 
     ' Verifica se x509 store contém certificados
     If _certificates.Count = 0 Then

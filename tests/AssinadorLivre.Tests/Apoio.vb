@@ -11,6 +11,7 @@ Imports UglyToad.PdfPig.Writer
 ' answers given to the modal windows a call opens.
 Friend Module Apoio
 
+    Friend Const Sha256 As String = "2.16.840.1.101.3.4.2.1"
     Friend ReadOnly Pasta As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "assinador-testes-" & Guid.NewGuid().ToString("N"))).FullName
 
     ' A one-page PDF drawing a JPEG for each resolution given (in DPI).
@@ -56,7 +57,8 @@ Friend Module Apoio
         Return achados(0)
     End Function
 
-    ' The signer of each signature in the file, after checking its CMS over the ByteRange bytes.
+    ' The signer of each signature in the file, after checking its CMS (digest SHA-256) over the
+    ' ByteRange bytes.
     Friend Function Signatarios(arquivo As String) As List(Of X509Certificate2)
         Dim bytes = File.ReadAllBytes(arquivo)
         Dim texto = Text.Encoding.GetEncoding(28591).GetString(bytes)
@@ -70,6 +72,7 @@ Friend Module Apoio
             Dim cms As New SignedCms(New ContentInfo(assinado), True)
             cms.Decode(der.Take(TamanhoDer(der)).ToArray())
             cms.CheckSignature(True)
+            Assert.Equal(Sha256, cms.SignerInfos(0).DigestAlgorithm.Value)
             resultado.Add(cms.SignerInfos(0).Certificate)
         Next
         ' The last signature covers the whole file.

@@ -12,18 +12,21 @@ Imports iTextSharp.text.pdf
 ' The public classes (A1 to A5) as another program calls them.
 Public Class AssinadorPDFTestes
 
+    ' Visible at 1 cm from the corner, 2 cm wide and 1 cm high (points are 72 to the inch).
     <Fact>
-    Public Sub A1_assina_com_o_certificado_dado_e_certifica()
+    Public Sub A1_assina_com_o_certificado_dado_visivel_e_certifica()
         Dim usuario = Certificado("Teste Usuario")
         Dim saida = Path.Combine(Pasta, "a1-certificado.pdf")
         Dim assinador As New AssinadorPDF(usuario)
         assinador.GarantiaDaAssinatura = AssinadorPDF.TipoGarantiaDaAssinatura.AlteracoesNaoPermitidas
+        assinador.AssinaturaVisivel(AssinadorPDF.TipoPosicaoAssinatura.VisivelColocacaoLivre, "Visivel", 1, 1, 1, 2, 1)
         assinador.AssinaPDF(CriaPdf("a1.pdf"), saida, "Revisão final", "São Paulo")
 
         Assert.Equal(usuario.Thumbprint, Signatarios(saida).Single().Thumbprint)
         Dim texto = Encoding.ASCII.GetString(File.ReadAllBytes(saida))
         Assert.Contains("<FEFF" & BitConverter.ToString(Encoding.BigEndianUnicode.GetBytes("Revisão final")).Replace("-", "") & ">", texto)
         Assert.Contains("<FEFF" & BitConverter.ToString(Encoding.BigEndianUnicode.GetBytes("São Paulo")).Replace("-", "") & ">", texto)
+        Assert.Matches("/T <FEFF005600690073006900760065006C> /V \d+ 0 R /P \d+ 0 R /Rect \[28\.34\d* 28\.34\d* 85\.03\d* 56\.69\d*\]", texto)
         Dim leitor As New PdfReader(saida)
         Assert.Equal(1, leitor.GetCertificationLevel())
         leitor.Close()
@@ -90,6 +93,7 @@ Public Class AssinadorTestes
                 Dim cms As New SignedCms(New ContentInfo(dados), desatachado)
                 cms.Decode(assinado)
                 cms.CheckSignature(True)
+                Assert.Equal(Sha256, cms.SignerInfos(0).DigestAlgorithm.Value)
                 Assert.Equal(usuario.Thumbprint, cms.SignerInfos(0).Certificate.Thumbprint)
                 Assert.Equal(dados, cms.ContentInfo.Content)
                 Assert.Equal(If(crls, New List(Of X509Crl)), New CmsSignedData(assinado).GetCrls("Collection").GetMatches(Nothing).Cast(Of X509Crl)())
@@ -110,6 +114,7 @@ Public Class CertHashTestes
         Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHash(Encoding.ASCII.GetBytes("abc"), SHA1.Create())))
         Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHashDeArquivo(arquivo, SHA1.Create())))
         Assert.Equal(esperado, BitConverter.ToString(CertHash.ObtemHash(New MemoryStream(Encoding.ASCII.GetBytes("abc")), SHA1.Create())))
+        Assert.Equal(SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes("ação")), CertHash.ObtemHash("ação", SHA1.Create()))
     End Sub
 
     ' A file read in several blocks, and an empty one, give the hash of all their bytes.
@@ -152,6 +157,39 @@ Public Class GerenciadorCertStoreTestes
                                     Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero))), Botao(DialogResult.Cancel))
         Responde(Sub() Assert.Equal(CertDigitalException.TipoErroCertDigital.CertificadoDigitalInvalido,
                                     Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero))), Escolhe("Teste Intruso"))
+        ' The filters leave a single certificate, taken without the dialog, or none.
+        Responde(Sub() achado = GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero, True, True, "Usuario"))
+        Assert.Equal("CN=Teste Usuario", achado.Subject)
+        Responde(Sub() Assert.Equal(CertDigitalException.TipoErroCertDigital.SemCertificadosParaSelecao,
+                                    Codigo(Sub() GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero, True, True, "Semchave"))))
+    End Sub
+
+End Class
+
+Public Class CertificadoTestes
+
+    ' A certificate whose Subject has no common name is named by its whole Subject.
+    <Fact>
+    Public Sub W4_erros_de_certificado_sem_nome_comum()
+        Dim par = DotNetUtilities.GetRsaKeyPair(New RSACryptoServiceProvider())
+        Dim gerador As New X509V1CertificateGenerator()
+        gerador.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.One)
+        gerador.SetIssuerDN(New X509Name("O=Orgao Teste"))
+        gerador.SetSubjectDN(New X509Name("O=Orgao Teste"))
+        gerador.SetNotBefore(DateTime.UtcNow.AddDays(-1))
+        gerador.SetNotAfter(DateTime.UtcNow.AddDays(1))
+        gerador.SetPublicKey(par.Public)
+        Dim semNome As New X509Certificate2(gerador.Generate(New Asn1SignatureFactory("SHA256WITHRSA", par.Private)).GetEncoded())
+        Assert.Equal("Erros no certificado 'O=Orgao Teste': ", Global.AssinadorLivre.Certificado.VerificaErros(semNome, False, True)(0))
+    End Sub
+
+    <Fact>
+    Public Sub Certificado_autoassinado_de_2048_bits_com_SHA256()
+        Dim arquivo = Path.Combine(Pasta, "autoassinado.cer")
+        Global.AssinadorLivre.Certificado.CriaCertificadoAutoAssinado("Teste Proprio", "proprio", arquivo, Path.Combine(Pasta, "autoassinado.pfx"), "senha", DateTime.Now, DateTime.Now.AddYears(1))
+        Dim criado As New X509Certificate2(arquivo)
+        Assert.Equal(2048, criado.PublicKey.Key.KeySize)
+        Assert.Equal("1.2.840.113549.1.1.11", criado.SignatureAlgorithm.Value)
     End Sub
 
 End Class
