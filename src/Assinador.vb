@@ -76,7 +76,7 @@ Public Class Assinador
         Try
             Dim Signer As System.Security.Cryptography.Pkcs.CmsSigner
             Dim Pkcs9ST As Pkcs9SigningTime
-            Dim certifChain As ContentInfo = New ContentInfo(BufferParaAssinar)
+            Dim Conteudo As ContentInfo = New ContentInfo(BufferParaAssinar)
 
             Pkcs9ST = New Pkcs9SigningTime(DataHora)
             Signer = New CmsSigner(Cert)
@@ -98,10 +98,10 @@ Public Class Assinador
 
                 'Deslocar do objeto SignedData de BouncyCastle para o objeto SignedCms de .NET
                 signedbytes = sd.GetEncoded("DER")
-                cms = New SignedCms(certifChain, Desatachado)
+                cms = New SignedCms(Conteudo, Desatachado)
                 cms.Decode(signedbytes) ' E sugerido que a importacao seja efetuada em duas etapas, para assegurar que o conteudo desatachado seja preservado.
             Else
-                cms = New SignedCms(certifChain, Desatachado)
+                cms = New SignedCms(Conteudo, Desatachado)
             End If
 
             ' Computa assinatura de forma separada para reter certos atributos

@@ -234,7 +234,6 @@ Class Certificado
         ' The comparison is an exact string match on the whole Subject, so RDN order and spacing
         ' must equal the resource text.
         If My.Resources.ResourceManager.GetString("ICPBrasilSubjectCertRoot") = Subject Then Return True
-        Dim Ret As Boolean
         Dim SubjectString As String
         Dim Cont As Integer = 1
         ' Numbered keys are read from 1 upward and the scan stops at the first missing number, so
@@ -248,7 +247,7 @@ Class Certificado
             End If
             Cont += 1
         Loop Until Cont > 100
-        Return Ret
+        Return False
     End Function
 
     Public Shared Function ObtemCadeiaDeCertificados(Cert As X509Certificate2) As X509Certificate2Collection
