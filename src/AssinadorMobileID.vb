@@ -24,8 +24,7 @@ Public Class AssinadorMobileID
     Public Function AssinaDados(ByVal Dados() As Byte, mobileID As String) As Byte()
         Try
             Dim SHA256 = New System.Security.Cryptography.SHA256CryptoServiceProvider()
-            Dim ByteSourceText As Byte() = Dados
-            Dim ByteHash As Byte() = SHA256.ComputeHash(ByteSourceText)
+            Dim ByteHash As Byte() = SHA256.ComputeHash(Dados)
             Dim StringHash As String = Convert.ToBase64String(ByteHash)
             Dim resposta = ApiMobileId.ApiMobileId.assinar(StringHash, mobileID)
             ' The dialog is modal, so polling and its time window start only after the user
@@ -160,14 +159,14 @@ Public Class AssinadorPDFMobileID
         ''' Values equal System.Security.Cryptography.X509Certificates.StoreName because
         ''' SelecionaCertificadoDigital casts them directly.
         ''' </summary>
-        My = 5
-        AddressBook = 1
-        AuthRoot = 2
-        CertificateAuthority = 3
-        Disallowed = 4
-        TrustedPeople = 7
-        TrustedPublisher = 8
-        Root = 6
+        My = StoreName.My
+        AddressBook = StoreName.AddressBook
+        AuthRoot = StoreName.AuthRoot
+        CertificateAuthority = StoreName.CertificateAuthority
+        Disallowed = StoreName.Disallowed
+        TrustedPeople = StoreName.TrustedPeople
+        TrustedPublisher = StoreName.TrustedPublisher
+        Root = StoreName.Root
     End Enum
 
     ' Variáveis de instância necessárias para o processo de assinatura
@@ -258,8 +257,7 @@ Public Class AssinadorPDFMobileID
     ''' </summary>
     Function PreencheArray(ByVal message() As Byte, ByVal sap As PdfSignatureAppearance) As Boolean
         Dim SHA256 = New System.Security.Cryptography.SHA256CryptoServiceProvider()
-        Dim ByteSourceText As Byte() = message
-        Dim ByteHash As Byte() = SHA256.ComputeHash(ByteSourceText)
+        Dim ByteHash As Byte() = SHA256.ComputeHash(message)
         Dim StringHash As String = Convert.ToBase64String(ByteHash)
         mobileIDGlobalArray.Add(StringHash)
         sapList.Add(sap)
@@ -377,8 +375,8 @@ Public Class AssinadorPDFMobileID
 
                     'Importando certificados com a BouncyCastle
                     Dim RawCert = cert.Export(X509ContentType.Cert)
-                    Dim pem As Asn1InputStream = New Asn1InputStream(RawCert)
-                    Dim oneCert As New Org.BouncyCastle.X509.X509Certificate(Org.BouncyCastle.Asn1.X509.X509CertificateStructure.GetInstance(pem.ReadObject()))
+                    Dim asn1 As Asn1InputStream = New Asn1InputStream(RawCert)
+                    Dim oneCert As New Org.BouncyCastle.X509.X509Certificate(Org.BouncyCastle.Asn1.X509.X509CertificateStructure.GetInstance(asn1.ReadObject()))
                     chain.Add(oneCert)
 
                 Next
@@ -388,10 +386,6 @@ Public Class AssinadorPDFMobileID
                 If isLote And iDoLote = 0 Then
                     BCCertChainCopy = chain
                 End If
-
-                Dim tsaClient As ITSAClient = Nothing
-                Dim crlList As List(Of ICrlClient) = Nothing
-                Dim ocspClient As IOcspClient = Nothing
             Catch ex As PDFException
                 Throw
             Catch ex As Exception
