@@ -9,12 +9,12 @@ Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.X509
 Imports iTextSharp.text.pdf
 
-' The public classes (A1 to A5) as another program calls them.
+' The public classes as another program calls them.
 Public Class AssinadorPDFTestes
 
     ' Visible at 1 cm from the corner, 2 cm wide and 1 cm high (points are 72 to the inch).
     <Fact>
-    Public Sub A1_assina_com_o_certificado_dado_visivel_e_certifica()
+    Public Sub Assina_com_o_certificado_dado_visivel_e_certifica()
         Dim usuario = Certificado("Teste Usuario")
         Dim saida = Path.Combine(Pasta, "a1-certificado.pdf")
         Dim assinador As New AssinadorPDF(usuario)
@@ -33,7 +33,7 @@ Public Class AssinadorPDFTestes
     End Sub
 
     <Fact>
-    Public Sub A1_certificado_escolhido_no_dialogo_assina_com_a_sua_chave()
+    Public Sub Certificado_escolhido_no_dialogo_assina_com_a_sua_chave()
         Dim assinador As New AssinadorPDF()
         Responde(Sub() assinador.SelecionaCertificadoDigital(IntPtr.Zero), Escolhe("Teste Usuario"))
         Dim saida = Path.Combine(Pasta, "a1-escolhido.pdf")
@@ -42,7 +42,7 @@ Public Class AssinadorPDFTestes
     End Sub
 
     <Fact>
-    Public Sub A1_entrada_inexistente_da_PDFException_e_nao_grava()
+    Public Sub Entrada_inexistente_da_PDFException_e_nao_grava()
         Dim assinador As New AssinadorPDF(Certificado("Teste Usuario"))
         Dim saida = Path.Combine(Pasta, "a1-nada.pdf")
         Dim ex = Assert.Throws(Of PDFException)(Sub() assinador.AssinaPDF(Path.Combine(Pasta, "nao-existe.pdf"), saida))
@@ -61,7 +61,7 @@ Public Class AssinadorTestes
     Private ReadOnly hash As Byte() = SHA1.Create().ComputeHash(dados)
 
     <Fact>
-    Public Sub A2_assina_e_verifica_com_a_chave_do_certificado()
+    Public Sub Assina_e_verifica_com_a_chave_do_certificado()
         Dim usuario = Certificado("Teste Usuario")
         Dim assinador As New Assinador(usuario)
         Assert.True(Assinador.VerificaDadosAssinados(dados, assinador.AssinaDados(dados), usuario))
@@ -70,7 +70,7 @@ Public Class AssinadorTestes
     End Sub
 
     <Fact>
-    Public Sub A2_par_novo_e_conteiner_CSP_verificam_com_a_chave_publica()
+    Public Sub Par_novo_e_conteiner_CSP_verificam_com_a_chave_publica()
         For Each assinador In {New Assinador(), New Assinador(Nothing, "assinador-livre-teste")}
             Assert.True(Assinador.VerificaDadosAssinados(dados, assinador.AssinaDados(dados), assinador.PublicParams))
             Assert.True(Assinador.VerificaHashAssinado(hash, assinador.AssinaHash(hash), assinador.PublicParams))
@@ -81,7 +81,7 @@ Public Class AssinadorTestes
 
     ' Attached and detached, without and with a CRL list, which the SignedData then holds.
     <Fact>
-    Public Sub A2_SignedData_anexado_e_separado_sem_e_com_CRL()
+    Public Sub SignedData_anexado_e_separado_sem_e_com_CRL()
         Dim usuario = Certificado("Teste Usuario")
         Dim gerador As New X509V2CrlGenerator()
         gerador.SetIssuerDN(New X509Name("CN=AC Teste AssinadorLivre"))
@@ -106,7 +106,7 @@ End Class
 Public Class CertHashTestes
 
     <Fact>
-    Public Sub A3_hash_de_texto_bytes_arquivo_e_stream()
+    Public Sub Hash_de_texto_bytes_arquivo_e_stream()
         Dim esperado = "A9-99-3E-36-47-06-81-6A-BA-3E-25-71-78-50-C2-6C-9C-D0-D8-9D"
         Dim arquivo = Path.Combine(Pasta, "abc.txt")
         File.WriteAllText(arquivo, "abc")
@@ -119,7 +119,7 @@ Public Class CertHashTestes
 
     ' A file read in several blocks, and an empty one, give the hash of all their bytes.
     <Fact>
-    Public Sub A3_arquivo_grande_e_vazio()
+    Public Sub Arquivo_grande_e_vazio()
         For Each tamanho In {300000, 0}
             Dim bytes = Enumerable.Range(0, tamanho).Select(Function(i) CByte(i Mod 251)).ToArray()
             Dim arquivo = Path.Combine(Pasta, "bloco" & tamanho & ".bin")
@@ -137,7 +137,7 @@ Public Class GerenciadorCertStoreTestes
     End Function
 
     <Fact>
-    Public Sub A4_filtros_de_chave_nome_e_validade()
+    Public Sub Filtros_de_chave_nome_e_validade()
         Dim achado = GerenciadorCertStore.ObtemCertificado(StoreName.My, True, True, "Teste Usuario", True, False, False, False, IntPtr.Zero)
         Assert.Equal("CN=Teste Usuario", achado.Subject)
         Assert.Equal(CertDigitalException.TipoErroCertDigital.SemCertificadosParaSelecao,
@@ -149,7 +149,7 @@ Public Class GerenciadorCertStoreTestes
     End Sub
 
     <Fact>
-    Public Sub A4_dialogo_escolhe_cancela_ou_recusa_invalido()
+    Public Sub Dialogo_escolhe_cancela_ou_recusa_invalido()
         Dim achado As X509Certificate2 = Nothing
         Responde(Sub() achado = GerenciadorCertStore.ObtemCertificado(StoreName.My, IntPtr.Zero), Escolhe("Teste Usuario"))
         Assert.Equal("CN=Teste Usuario", achado.Subject)
@@ -170,7 +170,7 @@ Public Class CertificadoTestes
 
     ' A certificate whose Subject has no common name is named by its whole Subject.
     <Fact>
-    Public Sub W4_erros_de_certificado_sem_nome_comum()
+    Public Sub Erros_de_certificado_sem_nome_comum()
         Dim par = DotNetUtilities.GetRsaKeyPair(New RSACryptoServiceProvider())
         Dim gerador As New X509V1CertificateGenerator()
         gerador.SetSerialNumber(Org.BouncyCastle.Math.BigInteger.One)
@@ -197,7 +197,7 @@ End Class
 Public Class AnalisadorPDFTestes
 
     <Fact>
-    Public Sub A5_maior_resolucao_de_arquivo_e_de_leitor_aberto()
+    Public Sub Maior_resolucao_de_arquivo_e_de_leitor_aberto()
         Dim x, y As Single
         AnalisadorPDF.ObtemMaiorResolucaoImagem(CriaPdf("a5.pdf", 150, 300), x, y)
         Assert.Equal({300.0F, 300.0F}, {x, y})

@@ -1,7 +1,7 @@
 Imports AssinadorLivre
 Imports iTextSharp.text.pdf
 
-' The window's jobs (W1 to W5), through frmPrincipal as the program shows it.
+' The window's jobs, through frmPrincipal as the program shows it.
 Public Class JanelaTestes
     Implements IDisposable
 
@@ -22,7 +22,7 @@ Public Class JanelaTestes
     End Function
 
     <Fact>
-    Public Sub W1_abre_com_versao_icone_imagens_e_motivo_e_local_salvos()
+    Public Sub Abre_com_versao_icone_imagens_e_motivo_e_local_salvos()
         Global.AssinadorLivre.My.Settings.Motivo = "Aprovação"
         Global.AssinadorLivre.My.Settings.Local = "Brasília"
         Using outra As New frmPrincipal()
@@ -37,7 +37,7 @@ Public Class JanelaTestes
     End Sub
 
     <Fact>
-    Public Sub W2_entrada_escolhida_propoe_a_saida_assinada()
+    Public Sub Entrada_escolhida_propoe_a_saida_assinada()
         Dim entrada = CriaPdf("contrato.pdf")
         Responde(Sub() janela.btnEntrada.PerformClick(), Arquivo(entrada))
         Assert.Equal(entrada, janela.txtEntrada.Text)
@@ -45,7 +45,7 @@ Public Class JanelaTestes
     End Sub
 
     <Fact>
-    Public Sub W3_saida_pede_a_entrada_antes_e_depois_propoe_o_nome()
+    Public Sub Saida_pede_a_entrada_antes_e_depois_propoe_o_nome()
         Dim vistas = Responde(Sub() janela.btnSaida.PerformClick(), Botao(DialogResult.OK))
         Assert.Equal({"Aviso: Por favor, selecione um arquivo de entrada antes."}, vistas)
 
@@ -58,7 +58,7 @@ Public Class JanelaTestes
     End Sub
 
     <Fact>
-    Public Sub W4_assina_salva_motivo_e_local_e_assina_de_novo_com_outro_nome()
+    Public Sub Assina_salva_motivo_e_local_e_assina_de_novo_com_outro_nome()
         Dim entrada = CriaPdf("oficio.pdf")
         Dim saida = Path.Combine(Pasta, "oficio - Assinado.pdf")
         Dim saida2 = Path.Combine(Pasta, "oficio - Assinado 2.pdf")
@@ -78,7 +78,7 @@ Public Class JanelaTestes
     End Sub
 
     <Fact>
-    Public Sub W4_imagem_acima_de_200_DPI_pergunta_e_Sim_segue()
+    Public Sub Imagem_acima_de_200_DPI_pergunta_e_Sim_segue()
         Dim entrada = CriaPdf("digitalizado.pdf", 300, 150)
         Dim saida = Path.Combine(Pasta, "digitalizado - Assinado.pdf")
         Dim vistas = Assina(entrada, saida, Botao(DialogResult.No))
@@ -93,7 +93,7 @@ Public Class JanelaTestes
 
     ' Each refusal shows its own message and writes no output.
     <Fact>
-    Public Sub W4_recusas_mostram_sua_mensagem_e_nao_gravam()
+    Public Sub Recusas_mostram_sua_mensagem_e_nao_gravam()
         Dim saida = Path.Combine(Pasta, "recusado.pdf")
         Dim entrada = CriaPdf("simples.pdf")
         Dim certificado = Path.Combine(Pasta, "certificado.pdf")
@@ -116,7 +116,7 @@ Public Class JanelaTestes
     End Sub
 
     <Fact>
-    Public Sub W5_sair_fecha_a_janela()
+    Public Sub Sair_fecha_a_janela()
         janela.btnSair.PerformClick()
         Assert.True(janela.IsDisposed OrElse Not janela.Visible)
     End Sub
